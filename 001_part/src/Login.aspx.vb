@@ -45,7 +45,7 @@ Partial Class Account_Login
         Using connection As New NpgsqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim commandstring0 As String = "SELECT text, psw, webo, wiwwdeny, nono FROM login9 where text = @name;"
             Dim command As NpgsqlCommand = New NpgsqlCommand(commandstring0, connection)
-            command.Parameters.AddWithValue("@name", myname)
+            command.Parameters.AddWithValue("@name", If(myname, ""))
             connection.Open()
 
             Dim mypsw2 As String

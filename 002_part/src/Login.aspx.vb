@@ -48,7 +48,7 @@ Partial Class Account_Login
         Dim wiwwdeny As Decimal
         Using connection As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command As New SqlCommand("SELECT text, psw, webo, wiwwdeny FROM login9 where text = @text;", connection)
-            command.Parameters.AddWithValue("@text", a_tmp)
+            command.Parameters.AddWithValue("@text", If(a_tmp, ""))
             connection.Open()
             Dim reader As SqlDataReader = command.ExecuteReader()
             If reader.HasRows Then
