@@ -126,7 +126,7 @@ Module Program
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While r.BaseStream.Position < message.Length
             Dim name As String = Encoding.Unicode.GetString(r.ReadBytes(2 * r.ReadByte()))
-            r.ReadByte()
+            If (r.ReadByte() And 2) <> 0 Then Refuse(w, "The parameterized query expects the parameter '" & name & "', which was not supplied.") : Return
             Dim type As Byte = r.ReadByte()
             If type <> &HE7 AndAlso type <> &HEF Then Refuse(w, "stand-in: parameter type 0x" & Hex(type) & " is not supported") : Return
             Dim maxLength As Integer = r.ReadUInt16()
