@@ -202,7 +202,7 @@ Module Program
             If types(i).StartsWith("bit") Then
                 w.Write(New Byte() {&H68, 1})
             ElseIf types(i).StartsWith("decimal") OrElse types(i).StartsWith("numeric") Then
-                Dim size As Match = Regex.Match(types(i), "\((\d+)\s*(?:,\s*(\d+))?\)")
+                Dim size As Match = Regex.Match(types(i), "\((\d+)")
                 w.Write(New Byte() {&H6A, 17, CByte(If(size.Success, size.Groups(1).Value, "18")), CByte(Scale(types(i)))})
             Else
                 w.Write(CByte(&HE7))
