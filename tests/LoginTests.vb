@@ -54,18 +54,20 @@ Public MustInherit Class LoginTests
     End Function
 
     <Fact>
-    Public Sub GoodSignInLogsCleansUpAndRedirects()
+    Public Sub GoodSignInLogsResetsCountCleansUpAndRedirects()
         Dim name As String = NewLogin("secret")
         Dim marker As String = Guid.NewGuid().ToString("N").Substring(0, 10)
         Sql("INSERT INTO vx (datt0, dakka0) VALUES (' .  . ', @p0)", marker)
         Sql("INSERT INTO " & IsTable & " (datt0, dakka0) VALUES ('.  .', @p0)", marker)
 
+        AssertRefused(SignIn(name, "wrong"))
         Dim response As HttpResponseMessage = SignIn(name, "secret")
 
         Assert.Equal(HttpStatusCode.Found, response.StatusCode)
         Assert.EndsWith("/Default.aspx", response.Headers.Location.OriginalString)
         Assert.Equal(HttpStatusCode.OK, New HttpClient().GetAsync(Site & "Default.aspx").Result.StatusCode)
         Assert.Equal(1, Count("SELECT count(*) FROM syslog WHERE usr = @p0 AND inout = 'вход через веб-клиент'", name))
+        Assert.Equal(0D, Convert.ToDecimal(Sql("SELECT wiwwdeny FROM login9 WHERE text = @p0", name)))
         Assert.Equal(Of Object)("", Sql("SELECT datt0 FROM vx WHERE dakka0 = @p0", marker))
         For Each column As String In CleanedColumns
             Assert.Equal(Of Object)("", Sql("SELECT " & column & " FROM " & IsTable & " WHERE dakka0 = @p0", marker))

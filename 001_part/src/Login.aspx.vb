@@ -75,6 +75,13 @@ Partial Class Account_Login
                             connection1.Close()
                         End Using
 
+                        Using connection0 As New NpgsqlConnection(GetConnectionStringByName("DefaultConnection"))
+                            Dim command0 As NpgsqlCommand = New NpgsqlCommand("UPDATE login9 SET wiwwdeny=0 where text = @name;", connection0)
+                            command0.Parameters.AddWithValue("@name", myname)
+                            connection0.Open()
+                            command0.ExecuteNonQuery()
+                        End Using
+
                         Using connection2 As New NpgsqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim command2 As NpgsqlCommand = New NpgsqlCommand("update ish set doppol1='' where doppol1 IS NULL;", connection2)
                             connection2.Open()

@@ -68,6 +68,12 @@ Partial Class Account_Login
                             readerServer9.Close()
                             ccx.Close()
                         End Using
+                        Using connectionServer0 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
+                            Dim commandServer0 As New SqlCommand("UPDATE login9 SET wiwwdeny=0 where text = @text;", connectionServer0)
+                            commandServer0.Parameters.AddWithValue("@text", a_tmp)
+                            connectionServer0.Open()
+                            commandServer0.ExecuteNonQuery()
+                        End Using
 
                         Using connectionServer10 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandServer10 As New SqlCommand("update vx set Datt0='' where LTRIM(RTRIM(datt0))='.  .';", connectionServer10)
