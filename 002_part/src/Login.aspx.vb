@@ -8,39 +8,39 @@ Partial Class Account_Login
 
     End Sub
     Protected Sub trylogin(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim a_tmp As String
-        a_tmp = Trim(TextBox1.Text)
-        a_tmp = Replace(a_tmp, "'", "")
-        a_tmp = Replace(a_tmp, "»", "")
-        a_tmp = Replace(a_tmp, "«", "")
-        a_tmp = Replace(a_tmp, "--", "")
-        a_tmp = Replace(a_tmp, "%", "")
-        a_tmp = Replace(a_tmp, "*", "")
-        a_tmp = Replace(a_tmp, " from", "")
-        a_tmp = Replace(a_tmp, " FROM", "")
-        a_tmp = Replace(a_tmp, "select ", "")
-        a_tmp = Replace(a_tmp, "SELECT ", "")
-        a_tmp = Replace(a_tmp, "update ", "")
-        a_tmp = Replace(a_tmp, "UPDATE ", "")
-        a_tmp = Replace(a_tmp, "drop ", "")
-        a_tmp = Replace(a_tmp, "DROP ", "")
+        Dim myname As String
+        myname = Trim(TextBox1.Text)
+        myname = Replace(myname, "'", "")
+        myname = Replace(myname, "»", "")
+        myname = Replace(myname, "«", "")
+        myname = Replace(myname, "--", "")
+        myname = Replace(myname, "%", "")
+        myname = Replace(myname, "*", "")
+        myname = Replace(myname, " from", "")
+        myname = Replace(myname, " FROM", "")
+        myname = Replace(myname, "select ", "")
+        myname = Replace(myname, "SELECT ", "")
+        myname = Replace(myname, "update ", "")
+        myname = Replace(myname, "UPDATE ", "")
+        myname = Replace(myname, "drop ", "")
+        myname = Replace(myname, "DROP ", "")
 
-        Dim a_tmp2 As String
-        a_tmp2 = Trim(TextBox2.Text)
-        a_tmp2 = Replace(a_tmp2, "'", "")
-        a_tmp2 = Replace(a_tmp2, "»", "")
-        a_tmp2 = Replace(a_tmp2, "«", "")
-        a_tmp2 = Replace(a_tmp2, "--", "")
-        a_tmp2 = Replace(a_tmp2, "%", "")
-        a_tmp2 = Replace(a_tmp2, "*", "")
-        a_tmp2 = Replace(a_tmp2, " from", "")
-        a_tmp2 = Replace(a_tmp2, " FROM", "")
-        a_tmp2 = Replace(a_tmp2, "select ", "")
-        a_tmp2 = Replace(a_tmp2, "SELECT ", "")
-        a_tmp2 = Replace(a_tmp2, "update ", "")
-        a_tmp2 = Replace(a_tmp2, "UPDATE ", "")
-        a_tmp2 = Replace(a_tmp2, "drop ", "")
-        a_tmp2 = Replace(a_tmp2, "DROP ", "")
+        Dim mypsw As String
+        mypsw = Trim(TextBox2.Text)
+        mypsw = Replace(mypsw, "'", "")
+        mypsw = Replace(mypsw, "»", "")
+        mypsw = Replace(mypsw, "«", "")
+        mypsw = Replace(mypsw, "--", "")
+        mypsw = Replace(mypsw, "%", "")
+        mypsw = Replace(mypsw, "*", "")
+        mypsw = Replace(mypsw, " from", "")
+        mypsw = Replace(mypsw, " FROM", "")
+        mypsw = Replace(mypsw, "select ", "")
+        mypsw = Replace(mypsw, "SELECT ", "")
+        mypsw = Replace(mypsw, "update ", "")
+        mypsw = Replace(mypsw, "UPDATE ", "")
+        mypsw = Replace(mypsw, "drop ", "")
+        mypsw = Replace(mypsw, "DROP ", "")
 
         Dim sPsw As String
         Dim sPsw2 As String
@@ -48,7 +48,7 @@ Partial Class Account_Login
         Dim wiwwdeny As Decimal
         Using connection As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command As New SqlCommand("SELECT text, psw, webo, wiwwdeny FROM login9 where text = @text;", connection)
-            command.Parameters.AddWithValue("@text", If(a_tmp, ""))
+            command.Parameters.AddWithValue("@text", If(myname, ""))
             connection.Open()
             Dim reader As SqlDataReader = command.ExecuteReader()
             If reader.HasRows Then
@@ -57,11 +57,11 @@ Partial Class Account_Login
                     sPsw2 = Trim(reader.GetString(1))
                     wiww = reader.GetBoolean(2)
                     wiwwdeny = reader.GetDecimal(3)
-                    If sPsw2 = a_tmp2 And wiww Then
+                    If sPsw2 = mypsw And wiww Then
                         Using ccx As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim insert1 As SqlCommand
                             insert1 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", ccx)
-                            insert1.Parameters.AddWithValue("@usr", a_tmp)
+                            insert1.Parameters.AddWithValue("@usr", myname)
                             ccx.Open()
                             Dim readerServer9 As SqlDataReader = insert1.ExecuteReader()
                             Dim iii As Integer = 1
@@ -70,7 +70,7 @@ Partial Class Account_Login
                         End Using
                         Using connectionServer0 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandServer0 As New SqlCommand("UPDATE login9 SET wiwwdeny=0 where text = @text;", connectionServer0)
-                            commandServer0.Parameters.AddWithValue("@text", a_tmp)
+                            commandServer0.Parameters.AddWithValue("@text", myname)
                             connectionServer0.Open()
                             commandServer0.ExecuteNonQuery()
                         End Using
@@ -267,7 +267,7 @@ Partial Class Account_Login
                             connectionServer2C.Close()
                         End Using
                         Session("identy") = "Yes"
-                        Session("usverr") = a_tmp
+                        Session("usverr") = myname
                         Response.Redirect("~/Default.aspx")
                         'если пароль правильный, то переход на default страницу, определяющую веб-сервис
                     Else
@@ -275,7 +275,7 @@ Partial Class Account_Login
                         Using ccx As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim insert1 As SqlCommand
                             insert1 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'неудачная попытка входа через веб-клиент',1)", ccx)
-                            insert1.Parameters.AddWithValue("@usr", a_tmp)
+                            insert1.Parameters.AddWithValue("@usr", myname)
                             ccx.Open()
                             Dim readerServer9 As SqlDataReader = insert1.ExecuteReader()
                             Dim iii As Integer = 1
@@ -285,7 +285,7 @@ Partial Class Account_Login
                         If wiwwdeny > 3 Then
                             Using connectionServer As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                                 Dim commandServer As New SqlCommand("UPDATE login9 SET webo=0 where text = @text;", connectionServer)
-                                commandServer.Parameters.AddWithValue("@text", a_tmp)
+                                commandServer.Parameters.AddWithValue("@text", myname)
                                 connectionServer.Open()
                                 Dim readerServer As SqlDataReader = commandServer.ExecuteReader()
                                 readerServer.Close()
@@ -294,7 +294,7 @@ Partial Class Account_Login
                         Else
                             Using connectionServer1 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                                 Dim commandServer1 As New SqlCommand("UPDATE login9 SET wiwwdeny=" & Str(wiwwdeny + 1) & " where text = @text;", connectionServer1)
-                                commandServer1.Parameters.AddWithValue("@text", a_tmp)
+                                commandServer1.Parameters.AddWithValue("@text", myname)
                                 connectionServer1.Open()
                                 Dim readerServer1 As SqlDataReader = commandServer1.ExecuteReader()
                                 readerServer1.Close()
