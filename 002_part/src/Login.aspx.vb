@@ -42,9 +42,8 @@ Partial Class Account_Login
         mypsw = Replace(mypsw, "drop ", "")
         mypsw = Replace(mypsw, "DROP ", "")
 
-        Dim sPsw As String
-        Dim sPsw2 As String
-        Dim wiww As Boolean
+        Dim mypsw2 As String
+        Dim webo As Boolean
         Dim wiwwdeny As Decimal
         Using connection As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
             Dim command As New SqlCommand("SELECT text, psw, webo, wiwwdeny FROM login9 where text = @text;", connection)
@@ -54,10 +53,10 @@ Partial Class Account_Login
             If reader.HasRows Then
                 While reader.Read()
                     Console.WriteLine(reader.GetString(0) & vbTab & "***" & vbTab & reader.GetBoolean(2) & vbTab & reader.GetDecimal(3))
-                    sPsw2 = Trim(reader.GetString(1))
-                    wiww = reader.GetBoolean(2)
+                    mypsw2 = Trim(reader.GetString(1))
+                    webo = reader.GetBoolean(2)
                     wiwwdeny = reader.GetDecimal(3)
-                    If sPsw2 = mypsw And wiww Then
+                    If mypsw2 = mypsw And webo Then
                         Using ccx As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim insert1 As SqlCommand
                             insert1 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", ccx)
