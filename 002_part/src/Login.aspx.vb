@@ -57,15 +57,15 @@ Partial Class Account_Login
                     webo = reader.GetBoolean(2)
                     wiwwdeny = reader.GetDecimal(3)
                     If mypsw2 = mypsw And webo Then
-                        Using ccx As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
-                            Dim insert1 As SqlCommand
-                            insert1 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", ccx)
-                            insert1.Parameters.AddWithValue("@usr", myname)
-                            ccx.Open()
-                            Dim readerServer9 As SqlDataReader = insert1.ExecuteReader()
+                        Using connectionServer9 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
+                            Dim commandServer9 As SqlCommand
+                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", connectionServer9)
+                            commandServer9.Parameters.AddWithValue("@usr", myname)
+                            connectionServer9.Open()
+                            Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
                             Dim iii As Integer = 1
                             readerServer9.Close()
-                            ccx.Close()
+                            connectionServer9.Close()
                         End Using
                         Using connectionServer0 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandServer0 As New SqlCommand("UPDATE login9 SET wiwwdeny=0 where text = @text;", connectionServer0)
@@ -271,15 +271,15 @@ Partial Class Account_Login
                         'если пароль правильный, то переход на default страницу, определяющую веб-сервис
                     Else
                         Label1.Text = "Неправильные имя пользователя или пароль!"
-                        Using ccx As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
-                            Dim insert1 As SqlCommand
-                            insert1 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'неудачная попытка входа через веб-клиент',1)", ccx)
-                            insert1.Parameters.AddWithValue("@usr", myname)
-                            ccx.Open()
-                            Dim readerServer9 As SqlDataReader = insert1.ExecuteReader()
+                        Using connectionServer9 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
+                            Dim commandServer9 As SqlCommand
+                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'неудачная попытка входа через веб-клиент',1)", connectionServer9)
+                            commandServer9.Parameters.AddWithValue("@usr", myname)
+                            connectionServer9.Open()
+                            Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
                             Dim iii As Integer = 1
                             readerServer9.Close()
-                            ccx.Close()
+                            connectionServer9.Close()
                         End Using
                         If wiwwdeny > 3 Then
                             Using connectionServer As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
