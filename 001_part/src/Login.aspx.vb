@@ -60,7 +60,6 @@ Partial Class Account_Login
                     nono = reader.GetDecimal(4)
 
                     If mypsw2 = mypsw And webo = True Then
-                        Dim i1 As Integer
                         Dim r1, r2, r3, r4, r5, r6, r7, r8, r9, r10, r11, r12, r13, r14, r15, r16, r17, r18, r19, r20, r21, r22, r23, r24, r25, r26, r27, r28, r29, r30 As NpgsqlDataReader
                         Using connection1 As NpgsqlConnection = New NpgsqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandstring = "INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Left(Now.Date.ToString, 10) & " " & Now.ToLongTimeString & "',@name,'вход через веб-клиент',TRUE)"
@@ -69,7 +68,6 @@ Partial Class Account_Login
 
                             connection1.Open()
                             r1 = command1.ExecuteReader()
-                            i1 = 1
 
                             r1.Close()
                             connection1.Close()
@@ -375,10 +373,8 @@ Partial Class Account_Login
                             command4.Parameters.AddWithValue("@name", myname)
 
                             connection4.Open()
-                            Dim i4 As Integer
                             Dim r4 As NpgsqlDataReader
                             r4 = command4.ExecuteReader()
-                            i4 = 1
 
                             r4.Close()
                             connection4.Close()

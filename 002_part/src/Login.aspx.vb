@@ -63,7 +63,6 @@ Partial Class Account_Login
                             commandServer9.Parameters.AddWithValue("@usr", myname)
                             connectionServer9.Open()
                             Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
-                            Dim iii As Integer = 1
                             readerServer9.Close()
                             connectionServer9.Close()
                         End Using
@@ -277,7 +276,6 @@ Partial Class Account_Login
                             commandServer9.Parameters.AddWithValue("@usr", myname)
                             connectionServer9.Open()
                             Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
-                            Dim iii As Integer = 1
                             readerServer9.Close()
                             connectionServer9.Close()
                         End Using
