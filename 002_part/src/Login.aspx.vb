@@ -59,7 +59,7 @@ Partial Class Account_Login
                     If mypsw2 = mypsw And webo Then
                         Using connectionServer9 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandServer9 As SqlCommand
-                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", connectionServer9)
+                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Left(Now.Date.ToString, 10) & " " & Now.ToLongTimeString & "',@usr,'вход через веб-клиент',1)", connectionServer9)
                             commandServer9.Parameters.AddWithValue("@usr", myname)
                             connectionServer9.Open()
                             Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
@@ -272,7 +272,7 @@ Partial Class Account_Login
                         Label1.Text = "Неправильные имя пользователя или пароль!"
                         Using connectionServer9 As New SqlConnection(GetConnectionStringByName("DefaultConnection"))
                             Dim commandServer9 As SqlCommand
-                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Microsoft.VisualBasic.Left(DateAndTime.Now.Date.ToString, 10) & " " & DateAndTime.Now.ToLongTimeString & "',@usr,'неудачная попытка входа через веб-клиент',1)", connectionServer9)
+                            commandServer9 = New SqlCommand("INSERT INTO syslog (dtime0,usr,inout,kl) VALUES ( '" & Left(Now.Date.ToString, 10) & " " & Now.ToLongTimeString & "',@usr,'неудачная попытка входа через веб-клиент',1)", connectionServer9)
                             commandServer9.Parameters.AddWithValue("@usr", myname)
                             connectionServer9.Open()
                             Dim readerServer9 As SqlDataReader = commandServer9.ExecuteReader()
